@@ -27,14 +27,18 @@ Class Main
 
         Dim AutorunKey as RegistryKey
 
-        If Autorun = True Then
-            AutorunKey = Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", True)
-            AutorunKey.SetValue("PowerEvent", Application.ExecutablePath)
-        Else
-            AutorunKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", True)
-            AutorunKey.DeleteValue("PowerEvent")
-        End If
-        AutorunKey.Close
+        Try
+            If Autorun = True Then
+                AutorunKey = Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", True)
+                AutorunKey.SetValue("PowerEvent", Application.ExecutablePath)
+            Else
+                AutorunKey = Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", True)
+                AutorunKey.DeleteValue("PowerEvent")
+            End If
+            AutorunKey.Close
+        Catch ex as Exception
+            MsgBox ("Autorun error: " & ex.Message ,MsgBoxStyle.Critical)
+        End Try
     End Sub
 
     Private Sub SystemEvents_PowerModeChanged(ByVal sender As Object, ByVal e As Microsoft.Win32.PowerModeChangedEventArgs) 

@@ -15,9 +15,9 @@ Public Class MainTests
         End Using
     End Function
 
-    ' Plays the host: hands the power-mode change to Main's handler, and closes each message
-    ' box as a user would, noting its text and whether the resume command had run by then.
-    Private Sub PowerModeChanged(Mode As PowerModes)
+    ' Plays the host: calls Main's method as Windows would, and closes each message box as a
+    ' user would, noting its text and whether the resume command had run by then.
+    Private Sub Run(Method As String, ParamArray Args As Object())
         Dim Closer As New Timer With {.Interval = 200, .Enabled = True}
         AddHandler Closer.Tick, Sub()
                                     For Each Box As Form In Application.OpenForms.Cast(Of Form).ToList()
@@ -25,8 +25,12 @@ Public Class MainTests
                                         Box.Close()
                                     Next
                                 End Sub
-        GetType(Main).GetMethod("SystemEvents_PowerModeChanged", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(New Main, {Nothing, New PowerModeChangedEventArgs(Mode)})
+        GetType(Main).GetMethod(Method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(New Main, Args)
         Closer.Dispose()
+    End Sub
+
+    Private Sub PowerModeChanged(Mode As PowerModes)
+        Run("SystemEvents_PowerModeChanged", Nothing, New PowerModeChangedEventArgs(Mode))
     End Sub
 
     Private Function Ran(Name As String) As Boolean
@@ -44,6 +48,11 @@ Public Class MainTests
         Finally
             First.Kill()
         End Try
+        ' A start that can't open the Run key for writing (missing here; on Windows, without the
+        ' rights to it) reports that and goes on.
+        Registry.LocalMachine.DeleteSubKey(RunKey)
+        Run("Main_Load", Nothing, EventArgs.Empty)
+        Assert.StartsWith("Autorun error: ", Assert.Single(Notices))
     End Sub
 
     <Fact>
