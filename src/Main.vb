@@ -44,48 +44,56 @@ Class Main
     Private Sub SystemEvents_PowerModeChanged(ByVal sender As Object, ByVal e As Microsoft.Win32.PowerModeChangedEventArgs) 
         If e.Mode = PowerModes.Suspend Then
 
-            Dim SuspendCommands As New StreamReader(My.Application.Info.DirectoryPath & "\SuspendCommands.txt")
-            Dim i as Integer = 0
-            While SuspendCommands.EndOfStream = False
+            Try
+                Dim SuspendCommands As New StreamReader(My.Application.Info.DirectoryPath & "\SuspendCommands.txt")
+                Dim i as Integer = 0
+                While SuspendCommands.EndOfStream = False
 
-                Dim SuspendCommand As String = SuspendCommands.ReadLine
-                SuspendCommand = SuspendCommand.Trim
-                ' i counts every line read, blank ones included, so the reported number matches
-                ' the line in the file.
-                i += 1
-                If SuspendCommand.Length > 0 Then
-                    Try 
-                        ' With Wait set to False, each command starts hidden and the loop
-                        ' continues at once, so a command may still be running when the system
-                        ' sleeps.
-                        Shell (SuspendCommand, AppWinStyle.Hide, False)
-                    Catch ex as Exception
-                        MsgBox ("Command error at line: " & i & vbCrLf & ex.Message ,MsgBoxStyle.Critical)
-                    End Try
-                End If
-            End While
-            SuspendCommands.Close
+                    Dim SuspendCommand As String = SuspendCommands.ReadLine
+                    SuspendCommand = SuspendCommand.Trim
+                    ' i counts every line read, blank ones included, so the reported number matches
+                    ' the line in the file.
+                    i += 1
+                    If SuspendCommand.Length > 0 Then
+                        Try 
+                            ' With Wait set to False, each command starts hidden and the loop
+                            ' continues at once, so a command may still be running when the system
+                            ' sleeps.
+                            Shell (SuspendCommand, AppWinStyle.Hide, False)
+                        Catch ex as Exception
+                            MsgBox ("Command error at line: " & i & vbCrLf & ex.Message ,MsgBoxStyle.Critical)
+                        End Try
+                    End If
+                End While
+                SuspendCommands.Close
+            Catch ex as Exception
+                MsgBox (ex.Message ,MsgBoxStyle.Critical)
+            End Try
 
         ElseIf e.Mode = PowerModes.Resume Then
             ' MsgBox blocks until it is dismissed, so no resume command starts until the user
             ' closes this notice.
             MsgBox("This is the DEMO version of PowerEvent. This message will be removed in full version." & vbCrLf & "Please mail to author@mail.example with ""PowerEvent"" in subject to obtain the full version." & vbCrLf & vbCrLf & "Thanks for using this program!", MsgBoxStyle.Information)
 
-            Dim ResumeCommands As New StreamReader(My.Application.Info.DirectoryPath & "\ResumeCommands.txt")
-            Dim i as Integer = 0
-            While ResumeCommands.EndOfStream = False
-                Dim ResumeCommand As String = ResumeCommands.ReadLine
-                ResumeCommand = ResumeCommand.Trim
-                i += 1
-                If ResumeCommand.Length > 0 Then
-                    Try 
-                        Shell (ResumeCommand, AppWinStyle.Hide, False)
-                    Catch ex as Exception
-                        MsgBox ("Command error at line: " & i & vbCrLf & ex.Message ,MsgBoxStyle.Critical)
-                    End Try
-                End If
-            End While
-            ResumeCommands.Close
+            Try
+                Dim ResumeCommands As New StreamReader(My.Application.Info.DirectoryPath & "\ResumeCommands.txt")
+                Dim i as Integer = 0
+                While ResumeCommands.EndOfStream = False
+                    Dim ResumeCommand As String = ResumeCommands.ReadLine
+                    ResumeCommand = ResumeCommand.Trim
+                    i += 1
+                    If ResumeCommand.Length > 0 Then
+                        Try 
+                            Shell (ResumeCommand, AppWinStyle.Hide, False)
+                        Catch ex as Exception
+                            MsgBox ("Command error at line: " & i & vbCrLf & ex.Message ,MsgBoxStyle.Critical)
+                        End Try
+                    End If
+                End While
+                ResumeCommands.Close
+            Catch ex as Exception
+                MsgBox (ex.Message ,MsgBoxStyle.Critical)
+            End Try
         End If
     End Sub
 

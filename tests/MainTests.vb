@@ -63,6 +63,9 @@ Public Class MainTests
         Assert.True(Ran("first") And Ran("after"))
         Assert.Single(Notices)
         Assert.StartsWith("Command error at line: 3" & vbCrLf, Notices(0))
+        File.Delete(Folder & "\SuspendCommands.txt")
+        PowerModeChanged(PowerModes.Suspend)
+        Assert.Contains("SuspendCommands.txt", Notices(1))
     End Sub
 
     <Fact>
@@ -74,5 +77,8 @@ Public Class MainTests
         Assert.Single(Notices)
         Assert.StartsWith("This is the DEMO version of PowerEvent.", Notices(0))
         Assert.EndsWith(" ran:False", Notices(0))
+        File.Delete(Folder & "\ResumeCommands.txt")
+        PowerModeChanged(PowerModes.Resume)
+        Assert.Contains("ResumeCommands.txt", Notices(2))
     End Sub
 End Class
